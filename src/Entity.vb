@@ -724,5 +724,8 @@ Public Class Entity
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
         Dim EntityCompared As Entity
         Dim returnValue As Integer
+        EntityCompared = CType(obj, Entity)
+        returnValue = sortByNumber().Compare(Me, EntityCompared)
+        Return returnValue
     End Function
 End Class

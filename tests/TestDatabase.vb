@@ -46,4 +46,11 @@ Module TestDatabase
         created.CreateRecord()
         Return created
     End Function
+
+    Function LinkRows(cnString As String, linkTable As String) As Integer
+        Using cn As New SqlConnection(cnString)
+            cn.Open()
+            Return CInt(New SqlCommand("SELECT COUNT(*) FROM " & linkTable, cn).ExecuteScalar())
+        End Using
+    End Function
 End Module
