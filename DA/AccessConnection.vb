@@ -13,11 +13,14 @@ Public Class AccessConnection
         If server = "" Then
             server = "localhost\SQLEXPRESS"
         End If
+        Dim settings As New DbConnectionStringBuilder From {{"Data Source", server}, {"Initial Catalog", DBName}}
         If login = "" Then
-            cnString = "Data Source=" + server + ";Initial Catalog=" + DBName + ";Integrated Security=True"
+            settings.Add("Integrated Security", True)
         Else
-            cnString = String.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};", server, DBName, login, password)
+            settings.Add("User ID", login)
+            settings.Add("Password", password)
         End If
+        cnString = settings.ConnectionString
         AccessConnection.dbType = dbType
         Using cn As New SqlConnection(cnString)
             cn.Open()

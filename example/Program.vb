@@ -47,7 +47,8 @@ Module Program
     End Function
 
     Sub Run(server As String, DBName As String, sql As String)
-        Using cn As New SqlConnection("Data Source=" & server & ";Initial Catalog=" & DBName & ";Integrated Security=True")
+        Dim settings As New System.Data.Common.DbConnectionStringBuilder From {{"Data Source", server}, {"Initial Catalog", DBName}, {"Integrated Security", True}}
+        Using cn As New SqlConnection(settings.ConnectionString)
             cn.Open()
             Call New SqlCommand(sql, cn).ExecuteNonQuery()
         End Using

@@ -16,12 +16,17 @@ Public Class DBServer
             serverName = "localhost\SQLEXPRESS"
         End If
 
+        ' Each value goes in through the builder, which quotes it, so a semicolon or equals sign
+        ' in it stays part of that value.
+        Dim settings As New Common.DbConnectionStringBuilder From {{"Data Source", serverName}, {"Initial Catalog", "master"}}
         'If login is empty, we'll assume integrated security
         If login = "" Then
-            cn.ConnectionString = "Data Source=" + serverName + ";Initial Catalog=master;Integrated Security=True"
+            settings.Add("Integrated Security", True)
         Else
-            cn.ConnectionString = String.Format("Data Source={0};Initial Catalog=master;User ID={1};Password={2};", serverName, login, password)
+            settings.Add("User ID", login)
+            settings.Add("Password", password)
         End If
+        cn.ConnectionString = settings.ConnectionString
 
         DA.SelectCommand = New SqlCommand(strQuery)
         DA.SelectCommand.Connection = cn

@@ -6,6 +6,7 @@ Public Class DatabaseTests
         MakeDatabase(listed, "Beta")
 
         Assert.Equal({"master", "Alpha", "Beta"}, CType(New DBServer(listed).getDBList(), List(Of String)))
+        Assert.Equal({"master", "Alpha", "Beta"}, CType(New DBServer(listed, "sa", "pass;word").getDBList(), List(Of String)))
         Dim ex = Assert.Throws(Of ApplicationException)(Function() New DBServer("localhost\MISSPELT"))
         Assert.StartsWith("Failed to open connection to SQL Server instance", ex.Message)
     End Sub
@@ -16,6 +17,7 @@ Public Class DatabaseTests
 
         Assert.Contains("Initial Catalog=" & opened.DBName, opened.cnString)
         Assert.True(opened.writePerm)
+        Assert.True(New Project(opened.DBName, "SQLServer", Server, "sa", "pass;word").writePerm)
         Assert.Throws(Of Exception)(Function() New Project("NoSuchProject", "SQLServer", Server))
     End Sub
 
