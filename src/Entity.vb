@@ -553,7 +553,8 @@ Public Class Entity
                 Throw New Exception(ex.Message)
             End Try
 
-            For Each relinput In inputs
+            ' A child with no mapping for this direction has Nothing for its related items.
+            For Each relinput In If(inputs, New List(Of String()))
                 If relinput(0) = ID Then
                     found = True
                     Exit For
@@ -582,7 +583,8 @@ Public Class Entity
                 Throw New Exception(ex.Message)
             End Try
 
-            For Each relinput In inputs
+            ' A child with no mapping for this direction has Nothing for its related items.
+            For Each relinput In If(inputs, New List(Of String()))
                 If relinput(0) = ID Then
                     found = True
                     Exit For
