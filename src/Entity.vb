@@ -724,10 +724,6 @@ Public Class Entity
         End Try
     End Function
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
-        Dim EntityCompared As Entity
-        Dim returnValue As Integer
-        EntityCompared = CType(obj, Entity)
-        returnValue = sortByNumber().Compare(Me, EntityCompared)
-        Return returnValue
+        Return sortByNumber().Compare(Me, obj)
     End Function
 End Class
