@@ -568,7 +568,7 @@ Public Class Entity
     Public Function IsOutputFromChild(ByVal ID As String, Optional ByRef found As Boolean = False) As Boolean
 
         Dim children As List(Of Entity)
-        Dim inputs As List(Of String())
+        Dim outputs As List(Of String())
 
         Try
             children = GetChildren("Comprises")
@@ -578,14 +578,14 @@ Public Class Entity
         For Each child In children
             Try
                 child.IsOutputFromChild(ID, found)
-                inputs = child.GetRelatedItems("Output")
+                outputs = child.GetRelatedItems("Output")
             Catch ex As Exception
                 Throw New Exception(ex.Message)
             End Try
 
             ' A child with no mapping for this direction has Nothing for its related items.
-            For Each relinput In If(inputs, New List(Of String()))
-                If relinput(0) = ID Then
+            For Each reloutput In If(outputs, New List(Of String()))
+                If reloutput(0) = ID Then
                     found = True
                     Exit For
                 End If
