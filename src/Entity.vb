@@ -371,7 +371,6 @@ Public Class Entity
     ''' </summary>
     Public Function DeleteLink(ByVal childType As String, ByVal childID As String, ByVal childTable As String) As String
         Dim LinkTable As String = ""
-        Dim newProperties As New Dictionary(Of String, Object)
         Dim relationship As String = childType
         Dim ID As Integer = properties("ID")
         ' Only self-links take this branch. SystemRequirement links go through the name checks
