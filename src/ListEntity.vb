@@ -43,16 +43,14 @@ Public Class ListEntity
         Dim dt As DataTable
         Dim e As Entity
         Dim i, j As Integer
-        Dim s As String
 
         ' Clearing first makes a second call replace the list instead of appending to it.
         Me.Clear()
-        s = entityType
 
         Try
-            dt = myData.GetRecords(s, "Number1, Number2, Number3, Number4, Number5, Number6", "1=1", "*", False)
+            dt = myData.GetRecords(entityType, "Number1, Number2, Number3, Number4, Number5, Number6", "1=1", "*", False)
             ' The version is read right after the records, so it describes the list just loaded.
-            _version = myData.GetClassVersion(s)
+            _version = myData.GetClassVersion(entityType)
         Catch ex As Exception
             Throw New ApplicationException("Error generating ListEntity:" & ex.Message)
         End Try
